@@ -164,14 +164,14 @@ Public Class PI
                     ' bound is 0 and an empty table is returned.
                     If iOnHeader > lastRowIndex Then Exit Do
                     'Check if first cell of the row is empty
-                    Dim r As DocumentFormat.OpenXml.Spreadsheet.Row = worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(f) f.RowIndex = iOnHeader).SingleOrDefault
+                    Dim r As DocumentFormat.OpenXml.Spreadsheet.Row = worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(f) f.RowIndex.Value = iOnHeader).SingleOrDefault
                     If r IsNot Nothing Then
                         Dim cExistsFirstCol As DocumentFormat.OpenXml.Spreadsheet.Cell = r.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell)().Where(Function(f) f.CellReference = $"A{iOnHeader}").SingleOrDefault
                         ' An empty column A ends the scan. A missing row only skips its block, so
                         ' gaps in the sheet do not stop the import.
                         If cExistsFirstCol Is Nothing OrElse cExistsFirstCol.InnerText.IsNullOrEmpty Then Exit Do 'If we get an empty cell, this indicates the end of the file
 
-                        Dim rValues As DocumentFormat.OpenXml.Spreadsheet.Row = worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(f) f.RowIndex = iOnHeader + 2).SingleOrDefault
+                        Dim rValues As DocumentFormat.OpenXml.Spreadsheet.Row = worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(f) f.RowIndex.Value = iOnHeader + 2).SingleOrDefault
                         If rValues IsNot Nothing Then
                             Dim cBarcode As DocumentFormat.OpenXml.Spreadsheet.Cell = rValues.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell)().Where(Function(f) f.CellReference = $"B{iOnHeader + 2}").SingleOrDefault
                             If cBarcode IsNot Nothing Then
