@@ -3,9 +3,17 @@
 ''' </summary>
 Public Class PITests
     Private WithEvents Plugin As New PI
-    Private Setting As String = "<clsPluginSettings><SourceCurrency>EUR</SourceCurrency><LocationCode>01</LocationCode></clsPluginSettings>"
+    Private Const Saved As String = "<clsPluginSettings><SourceCurrency>EUR</SourceCurrency><LocationCode>01</LocationCode></clsPluginSettings>"
+    Private Setting As String = Saved
     Private Rate As Object = 1.5D
     Private ReadOnly Asked As New List(Of String)
+    Private Accept As Boolean
+
+    Private Sub Plugin_PropertyGridSettings(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Plugin.PropertyGridSettings
+        Asked.Add("Grid " & DirectCast(sender, clsPluginSettings).LocationCode)
+        DirectCast(sender, clsPluginSettings).LocationCode = "02"
+        e.Cancel = Not Accept
+    End Sub
 
     Private Sub Plugin_SettingsAction(sender As J2BasePI.iJ2BasePI, e As J2BasePI.PluginSettingsEventArgs) Handles Plugin.SettingsAction
         Asked.Add(e.SettingAction.ToString & " " & e.SettingName)
@@ -48,11 +56,75 @@ Public Class PITests
         Return FileName
     End Function
 
-    Private Function Import(FileName As String) As Dictionary(Of String, XElement)
+    Private Function Import(FileName As String, Optional Target As PI = Nothing) As Dictionary(Of String, XElement)
+        Asked.Clear()
         Using Reader As New IO.StreamReader(FileName)
-            Return Plugin.PreProcessData(Reader, Nothing, "SUP1")
+            Return If(Target, Plugin).PreProcessData(Reader, Nothing, "SUP1")
         End Using
     End Function
+
+    Private Function ImportError(FileName As String, Optional Target As PI = Nothing) As String
+        Return Record.Exception(Function() Import(FileName, Target)).Message
+    End Function
+
+    <Fact>
+    Public Sub ListsThePlugin()
+        Dim Listed As J2BasePI.iJ2BasePI = Plugin
+        Listed.PluginInitialized()
+        Assert.Equal(32, Listed.Logo.Width)
+        Assert.Equal(GetType(PI).Assembly.Location, Listed.DLLFile)
+        Assert.Equal(GetType(PI).Assembly.GetName.Version, Listed.AboutVersion)
+    End Sub
+
+    <Fact>
+    Public Sub EditsTheSettingsFromTheContextMenu()
+        Dim Item As ToolStripItem = Plugin.ContextMenuStrip.Items.Cast(Of ToolStripItem).Single(Function(x) x.Text = "Settings")
+        Setting = ""
+        Item.PerformClick()
+        Assert.Equal({"GetSetting General", "Grid "}, Asked)
+        Assert.Equal("", Setting)
+        Setting = Saved
+        Accept = True
+        Asked.Clear()
+        Item.PerformClick()
+        Assert.Equal({"GetSetting General", "Grid 01", "SetSetting General"}, Asked)
+        Assert.Contains("<SourceCurrency>EUR</SourceCurrency>", Setting)
+        Assert.Contains("<LocationCode>02</LocationCode>", Setting)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsBlocksOfThreeRowsFromRow31UntilColumnAIsEmpty()
+        Dim o = Import(Workbook("A28=0", "E28=V", "H28=1", "B30=early", "A31=1", "E31=V", "H31=1", "B32=wrong", "B33=@first",
+                                "A34=2", "E34=V", "H34=2", "B36=", "B39=orphan", "A40=4", "E40=V", "H40=4", "B42=second",
+                                "A43=", "A46=6", "E46=V", "H46=6", "B48=after"))
+        Assert.Equal({"first", "second"}, o("Stocks").Descendants("StkCode").Select(Function(x) x.Value))
+    End Sub
+
+    <Fact>
+    Public Sub RefusesWhatItCannotImport()
+        Dim Good As String = Workbook("A31=1", "E31=V", "H31=1", "B33=1")
+        Assert.Equal("DataStream is empty!", Record.Exception(Function() Plugin.PreProcessData(Nothing, Nothing, "")).Message)
+        Assert.Equal("Data Streams of type 'System.IO.MemoryStream' are not implemented!", Record.Exception(Function() Plugin.PreProcessData(New IO.StreamReader(New IO.MemoryStream), Nothing, "")).Message)
+        Assert.Equal("Files of extension type '.tmp' are not implemented!", ImportError(IO.Path.GetTempFileName))
+        Assert.Empty(Asked)
+        Dim XmlFile As String = IO.Path.ChangeExtension(IO.Path.GetTempFileName, ".xml")
+        IO.File.WriteAllText(XmlFile, "<Workbook/>")
+        Assert.Equal("Imports from Excel XML are not implemented!", ImportError(XmlFile))
+        Assert.Equal({"GetSetting General", "Rate EUR"}, Asked)
+        Assert.Equal("Event 'SettingsAction' is not handled!", ImportError(Good, New PI))
+        Rate = Nothing
+        Assert.Equal("Did not get Exchange Rate for 'EUR'", ImportError(Good))
+        Setting = Nothing
+        Assert.Equal("Could not get Settigns for this Plugin!", ImportError(Good))
+        Setting = "<clsPluginSettings><SourceCurrency>EUR</SourceCurrency></clsPluginSettings>"
+        Rate = 1D
+        Assert.Equal("Location Code is not set in the Settings for this Plugin!", ImportError(Good))
+        Setting = Saved
+        Dim ErrorLog As New IO.StringWriter
+        Console.SetError(ErrorLog)
+        Assert.IsType(Of InvalidCastException)(Record.Exception(Function() Import(Workbook("A31=1", "E31=V", "H31=n/a", "B33=1"))))
+        Assert.Contains("""n/a""", ErrorLog.ToString)
+    End Sub
 
     <Fact>
     Public Sub ImportBuildsStockBCAndStocks()
