@@ -120,9 +120,11 @@ Public Class PITests
         Rate = 1D
         Assert.Equal("Location Code is not set in the Settings for this Plugin!", ImportError(Good))
         Setting = Saved
-        Dim ErrorLog As New IO.StringWriter
+        Dim ErrorLog As New IO.StringWriter, StandardError As IO.TextWriter = Console.Error
         Console.SetError(ErrorLog)
-        Assert.IsType(Of InvalidCastException)(Record.Exception(Function() Import(Workbook("A31=1", "E31=V", "H31=n/a", "B33=1"))))
+        Dim BadPrice As Exception = Record.Exception(Function() Import(Workbook("A31=1", "E31=V", "H31=n/a", "B33=1")))
+        Console.SetError(StandardError)
+        Assert.IsType(Of InvalidCastException)(BadPrice)
         Assert.Contains("""n/a""", ErrorLog.ToString)
     End Sub
 

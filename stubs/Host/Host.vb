@@ -8,7 +8,8 @@ Module Host
     <STAThread>
     Function Main(args() As String) As Integer
         For Each a As String In args.Where(Function(x) x.Contains("="))
-            Rates(a.Split("="c)(0)) = Decimal.Parse(a.Split("="c)(1), Globalization.CultureInfo.InvariantCulture)
+            Dim Pair() As String = a.Split("="c)
+            Rates(Pair(0)) = Decimal.Parse(Pair(1), Globalization.CultureInfo.InvariantCulture)
         Next
         Dim Plain() As String = args.Where(Function(x) Not x.Contains("=")).ToArray
         If Plain.Length = 0 Then
