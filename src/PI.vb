@@ -72,6 +72,7 @@ Public Class PI
         RaiseEvent GetExchangeRate(Me, oExchangeRate)
         If oExchangeRate.Cancel Then Throw New Exception("Did not get Exchange Rate for '{0}'".FormatWith(oPISettings.SourceCurrency))
         ' This fails unless the host returned a boxed Decimal.
+        ' It is the base currency amount of one unit of the source currency: each price is multiplied by it.
         Dim oExchangeRateAmount As Decimal = DirectCast(oExchangeRate.ReturnObject, Decimal)
 
         ' The location code is checked before the workbook is opened, so a bad setting fails
@@ -104,7 +105,7 @@ Public Class PI
                     ))
                 oStkXML.Add(New Xml.Linq.XElement("Row", New XAttribute("ImportType", "MustBeMatchedElseSkip"),
                     New Xml.Linq.XElement("StkCode", dr(0).ToString.Trim),
-                    New Xml.Linq.XElement("StkSelling1", dr(2).ToString.Left(40).Trim)
+                    New Xml.Linq.XElement("StkSelling1", Numeric_Extensions.NumRound(Of Decimal)(CDec(dr(2)) * oExchangeRateAmount, 2).ToString.Left(40).Trim)
                     ))
             Catch ex As COOPException
                 RaiseEvent LogMessage(Me, ex.e)
@@ -211,7 +212,8 @@ Public Class PI
     End Function
 
     Private Function GetCellValue(cell As DocumentFormat.OpenXml.Spreadsheet.Cell, workbookPart As DocumentFormat.OpenXml.Packaging.WorkbookPart) As String
-        Dim oValue As String = cell.InnerText
+        ' A formula cell holds its formula beside its value, so only the value is read.
+        Dim oValue As String = If(cell.CellValue Is Nothing, cell.InnerText, cell.CellValue.Text)
         If cell.DataType IsNot Nothing AndAlso cell.DataType.Value = DocumentFormat.OpenXml.Spreadsheet.CellValues.SharedString Then
             Dim stringTable As DocumentFormat.OpenXml.Packaging.SharedStringTablePart = workbookPart.GetPartsOfType(Of DocumentFormat.OpenXml.Packaging.SharedStringTablePart)().FirstOrDefault
             ' A shared string cell holds only an index into the workbook's shared string table;

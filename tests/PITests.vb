@@ -26,7 +26,8 @@ Public Class PITests
     End Sub
 
     ''' <summary>
-    ''' Writes a one-sheet workbook from cells such as "A31=x"; a value after "=@" is a shared string.
+    ''' Writes a one-sheet workbook from cells such as "A31=x"; a value after "=@" is a shared string,
+    ''' one after "=#" a formula that gives itself.
     ''' </summary>
     Private Shared Function Workbook(ParamArray Cells() As String) As String
         Dim FileName As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString & ".xlsx")
@@ -50,6 +51,7 @@ Public Class PITests
                     Cell.CellValue = New CellValue((Strings.ChildElements.Count - 1).ToString)
                     Cell.DataType = CellValues.SharedString
                 End If
+                If Value.StartsWith("#") Then Cell.CellFormula = New CellFormula(Value.Substring(1)) : Cell.CellValue = New CellValue(Value.Substring(1))
                 r.AppendChild(Cell)
             Next
         End Using
@@ -130,13 +132,13 @@ Public Class PITests
 
     <Fact>
     Public Sub ImportBuildsStockBCAndStocks()
-        Dim o = Import(Workbook("A31=1", "E31=@V1", "H31=12.3456", "B33=@6001", "A34=2", "E34=V0", "H34=3", "B36=6002"))
+        Dim o = Import(Workbook("A31=1", "E31=@V1", "H31=12.3456", "B33=@6001", "A34=2", "E34=V0", "H34=#3", "B36=6002"))
         Assert.Equal({"GetSetting General", "Rate EUR"}, Asked)
         Assert.Equal("<StockBC><Row ImportType=""MustBeMatchedElseSkip""><SBCCode>6001</SBCCode><SBCStkCode>6001</SBCStkCode><SBCType>S</SBCType></Row>" &
                      "<Row ImportType=""MustBeMatchedElseSkip""><SBCCode>6002</SBCCode><SBCStkCode>6002</SBCStkCode><SBCType>S</SBCType></Row></StockBC>",
                      o("StockBC").ToString(SaveOptions.DisableFormatting))
-        Assert.Equal("<Stocks><Row ImportType=""MustBeMatchedElseSkip""><StkCode>6001</StkCode><StkSelling1>12.35</StkSelling1></Row>" &
-                     "<Row ImportType=""MustBeMatchedElseSkip""><StkCode>6002</StkCode><StkSelling1>3</StkSelling1></Row></Stocks>",
+        Assert.Equal("<Stocks><Row ImportType=""MustBeMatchedElseSkip""><StkCode>6001</StkCode><StkSelling1>18.53</StkSelling1></Row>" &
+                     "<Row ImportType=""MustBeMatchedElseSkip""><StkCode>6002</StkCode><StkSelling1>4.5</StkSelling1></Row></Stocks>",
                      o("Stocks").ToString(SaveOptions.DisableFormatting))
     End Sub
 End Class
