@@ -92,10 +92,8 @@ Public Class PI
         ' follow.
         Dim oSBCXML As New Xml.Linq.XElement("StockBC") : oSBCXML.Add("")
         Dim oStkXML As New Xml.Linq.XElement("Stocks") : oStkXML.Add("")
-        Dim i As Integer = 0
         For Each dr As DataRow In dt.Rows
             Try
-                i += 1
                 ' The barcode is used as both the barcode and its stock code, so each row links a
                 ' barcode to the stock item with the same code.
                 oSBCXML.Add(New Xml.Linq.XElement("Row", New XAttribute("ImportType", "MustBeMatchedElseSkip"),
@@ -128,7 +126,6 @@ Public Class PI
     Private Function COOPImportXLSX(FilePath As String, Optional sheetName As String = Nothing, Optional HasHeaderRow As Boolean = True) As DataTable
         If My.Computer.FileSystem.FileExists(FilePath) = False Then Throw New Exception("File does not exists.")
 
-        Dim excelFileInfo As New System.IO.FileInfo(FilePath)
         Dim oDT As New DataTable
 
         Try
@@ -172,9 +169,9 @@ Public Class PI
                         ' gaps in the sheet do not stop the import.
                         If cExistsFirstCol Is Nothing OrElse cExistsFirstCol.InnerText.IsNullOrEmpty Then Exit Do 'If we get an empty cell, this indicates the end of the file
 
-                        Dim rValues As DocumentFormat.OpenXml.Spreadsheet.Row = worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(f) f.RowIndex.Value = iOnHeader + 2).SingleOrDefault
-                        If rValues IsNot Nothing Then
-                            Dim cBarcode As DocumentFormat.OpenXml.Spreadsheet.Cell = rValues.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell)().Where(Function(f) f.CellReference = $"B{iOnHeader + 2}").SingleOrDefault
+                        Dim rBarcode As DocumentFormat.OpenXml.Spreadsheet.Row = worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row).Where(Function(f) f.RowIndex.Value = iOnHeader + 2).SingleOrDefault
+                        If rBarcode IsNot Nothing Then
+                            Dim cBarcode As DocumentFormat.OpenXml.Spreadsheet.Cell = rBarcode.Elements(Of DocumentFormat.OpenXml.Spreadsheet.Cell)().Where(Function(f) f.CellReference = $"B{iOnHeader + 2}").SingleOrDefault
                             If cBarcode IsNot Nothing Then
                                 Dim Barcode As String = GetCellValue(cBarcode, oWorkbookPart)
                                 If Barcode.IsNullOrEmpty Then
@@ -278,8 +275,7 @@ Public Class PI
 
     Public ReadOnly Property DLLFile As String Implements J2BasePI.iJ2BasePI.DLLFile
         Get
-            Dim dll As New IO.FileInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
-            Return dll.FullName
+            Return New IO.FileInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FullName
         End Get
     End Property
 
