@@ -1,4 +1,4 @@
-' Stand-in for the host program: it loads the plug-in and does the host's part of each job, no more.
+' Stand-in for the host program: it loads the plug-in and plays the host's part, no more.
 ' Host.exe                                  lists the plug-in and shows it in a window
 ' Host.exe workbook [supplier] [CODE=rate]  imports the workbook and prints the XML
 Module Host
